@@ -22,9 +22,10 @@ Public Class AtualizadorTests
         info.Environment("MONO_IOMAP") = "all"
         Using atualizador = Process.Start(info), xdotool = Process.Start(New ProcessStartInfo("xdotool", "search --sync --name ^Atualizador getwindowname key --window %1 Return") With {.RedirectStandardOutput = True})
             Dim saida = atualizador.StandardOutput.ReadToEndAsync()
-            If Not xdotool.WaitForExit(60000) Then xdotool.Kill()
+            Dim apareceu = xdotool.WaitForExit(60000)
+            If Not apareceu Then xdotool.Kill()
             If Not atualizador.WaitForExit(60000) Then atualizador.Kill(True)
-            Assert.True(atualizador.HasExited And xdotool.ExitCode = 0, "A caixa de mensagem não apareceu.")
+            Assert.True(apareceu AndAlso atualizador.HasExited AndAlso xdotool.ExitCode = 0, "A caixa de mensagem não apareceu.")
             Return (xdotool.StandardOutput.ReadToEnd().Trim(), saida.Result)
         End Using
     End Function
