@@ -5,7 +5,7 @@ Public Class frm__update
 
     Private Sub frm__update_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Dim fastZip As New FastZip()
-        Dim strVersaoAtualizador As String = My.Application.Info.Version.Major & "." & My.Application.Info.Version.MajorRevision & "." & My.Application.Info.Version.Minor & "." & My.Application.Info.Version.MinorRevision
+        Dim strVersaoAtualizador As String = My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & "." & My.Application.Info.Version.Build & "." & My.Application.Info.Version.Revision
         Try
             ' Apagar o arquivo Nistagmus.exe.old se existe
             My.Computer.FileSystem.DeleteFile(My.Application.Info.DirectoryPath & "\Nistagmus.exe.Old")
