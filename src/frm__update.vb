@@ -43,7 +43,17 @@ Public Class frm__update
         End If
         If Not Dir(My.Application.Info.DirectoryPath & "\update.zip", FileAttribute.Archive) = "" Then
             'Expandir o arquivo zip de atualização
-            fastZip.ExtractZip(My.Application.Info.DirectoryPath & "\update.zip", My.Application.Info.DirectoryPath & "\", "")
+            Try
+                fastZip.ExtractZip(My.Application.Info.DirectoryPath & "\update.zip", My.Application.Info.DirectoryPath & "\", "")
+            Catch ex As Exception
+                'O arquivo zip não pôde ser expandido: colocar o executável antigo Nistagmus.exe de volta no lugar.
+                My.Computer.FileSystem.MoveFile(My.Application.Info.DirectoryPath & "\Nistagmus.exe.Old", My.Application.Info.DirectoryPath & "\Nistagmus.exe", True)
+                MsgBox("O arquivo de atualização update.zip não pôde ser expandido." & vbCrLf & _
+                       ex.Message & vbCrLf & _
+                       "A Atualização será cancelada.", _
+                        MsgBoxStyle.Information, My.Application.Info.AssemblyName & " " & strVersaoAtualizador)
+                End
+            End Try
             'Apagar o arquivo zip de atualização
             My.Computer.FileSystem.DeleteFile(My.Application.Info.DirectoryPath & "\update.zip")
             'Apagar o executável antigo Nistagmus.exe.Old 

@@ -62,6 +62,19 @@ Public Class AtualizadorTests
     End Sub
 
     <Fact>
+    Public Sub Com_update_zip_corrompido_repoe_o_executavel_antigo()
+        File.WriteAllText(Caminho("Nistagmus.exe"), "executável antigo")
+        File.WriteAllText(Caminho("update.zip"), "zip")
+
+        Dim resultado = Executar()
+
+        Assert.Equal("Atualizador 1.0.0.0", resultado.Titulo)
+        Assert.Equal("executável antigo", File.ReadAllText(Caminho("Nistagmus.exe")))
+        Assert.False(File.Exists(Caminho("Nistagmus.exe.Old")))
+        Assert.Equal("zip", File.ReadAllText(Caminho("update.zip")))
+    End Sub
+
+    <Fact>
     Public Sub Sem_o_executavel_cancela_a_atualizacao()
         File.WriteAllText(Caminho("update.zip"), "zip")
         Dim antes = Directory.GetFiles(pasta)
